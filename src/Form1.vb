@@ -201,7 +201,7 @@ Public Class Form1
     For i As Integer = 0 To 10
       CB_ContrastPassPA.Items.Add("Kontrast " & (i * 10))
     Next
-    CB_Contrast.SelectedIndex = 0
+    CB_ContrastPassPA.SelectedIndex = 0
 
     CB_PictureBrightness.Items.Add("-30")
     CB_PictureBrightness.Items.Add("-25")
