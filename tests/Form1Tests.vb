@@ -66,6 +66,11 @@ Public Class Form1Tests
     Return Path.Combine(m_Root, variable, folder, "TwainConfigPassPA.txt")
   End Function
 
+  Private Sub WriteConfigFile(variable As String, xml As String)
+    Directory.CreateDirectory(Path.GetDirectoryName(ConfigFile(variable)))
+    File.WriteAllText(ConfigFile(variable), xml)
+  End Sub
+
   <Fact>
   Public Sub Start_FillsEveryListAndShowsThePreview()
     Dim f As Form1 = ShowForm(DialogResult.Yes)
@@ -203,8 +208,7 @@ Public Class Form1Tests
 
   <Fact>
   Public Sub LoadAtStart_IgnoresUnknownValuesAndClampsMargins()
-    Directory.CreateDirectory(Path.GetDirectoryName(ConfigFile("APPDATA")))
-    File.WriteAllText(ConfigFile("APPDATA"),
+    WriteConfigFile("APPDATA",
       "<TwainConfiguration><Colormode>7</Colormode><Brightness>28</Brightness><Contrast>55</Contrast>" &
       "<Resolution>150</Resolution><Filter>2</Filter><Rotation>4</Rotation><Light>0</Light>" &
       "<ManualSelection_Left>250</ManualSelection_Left><ManualSelection_Top>-5</ManualSelection_Top>" &
@@ -223,8 +227,7 @@ Public Class Form1Tests
   <Fact>
   Public Sub LoadAtStart_NoKeepsDefaultsAndOffersOnlyTheFirstFile()
     For Each variable As String In {"APPDATA", "PROGRAMDATA"}
-      Directory.CreateDirectory(Path.GetDirectoryName(ConfigFile(variable)))
-      File.WriteAllText(ConfigFile(variable), "<TwainConfiguration><Light>1</Light></TwainConfiguration>")
+      WriteConfigFile(variable, "<TwainConfiguration><Light>1</Light></TwainConfiguration>")
     Next
 
     Dim f As Form1 = ShowForm(DialogResult.No)
@@ -241,11 +244,9 @@ Public Class Form1Tests
   <InlineData(False)>
   Public Sub LoadAtStart_MachineWideComesBeforeTwainFolder(withMachineWideFile As Boolean)
     If withMachineWideFile Then
-      Directory.CreateDirectory(Path.GetDirectoryName(ConfigFile("PROGRAMDATA")))
-      File.WriteAllText(ConfigFile("PROGRAMDATA"), "<TwainConfiguration><Laser>0</Laser></TwainConfiguration>")
+      WriteConfigFile("PROGRAMDATA", "<TwainConfiguration><Laser>0</Laser></TwainConfiguration>")
     End If
-    Directory.CreateDirectory(Path.GetDirectoryName(ConfigFile("WINDIR")))
-    File.WriteAllText(ConfigFile("WINDIR"), "<TwainConfiguration><Laser>1</Laser></TwainConfiguration>")
+    WriteConfigFile("WINDIR", "<TwainConfiguration><Laser>1</Laser></TwainConfiguration>")
 
     Dim f As Form1 = ShowForm(DialogResult.Yes)
 
