@@ -583,15 +583,15 @@ Public Class Form1
                   CB_ManualSelectionEnabled.SelectedIndex = 2
               End Select
             Case "ManualSelection_Left"
-              ' Clamped to 0..100, the spinners' default range, because setting Value outside
-              ' Minimum..Maximum throws.
-              NumericUpDown1.Value = Math.Max(0L, Math.Min(100L, CLng(xmlChild.InnerText)))
+              ' Clamped to the spinner's Minimum..Maximum, because setting Value outside that
+              ' range throws.
+              NumericUpDown1.Value = Math.Max(NumericUpDown1.Minimum, Math.Min(NumericUpDown1.Maximum, CLng(xmlChild.InnerText)))
             Case "ManualSelection_Top"
-              NumericUpDown2.Value = Math.Max(0L, Math.Min(100L, CLng(xmlChild.InnerText)))
+              NumericUpDown2.Value = Math.Max(NumericUpDown2.Minimum, Math.Min(NumericUpDown2.Maximum, CLng(xmlChild.InnerText)))
             Case "ManualSelection_Right"
-              NumericUpDown3.Value = Math.Max(0L, Math.Min(100L, CLng(xmlChild.InnerText)))
+              NumericUpDown3.Value = Math.Max(NumericUpDown3.Minimum, Math.Min(NumericUpDown3.Maximum, CLng(xmlChild.InnerText)))
             Case "ManualSelection_Bottom"
-              NumericUpDown4.Value = Math.Max(0L, Math.Min(100L, CLng(xmlChild.InnerText)))
+              NumericUpDown4.Value = Math.Max(NumericUpDown4.Minimum, Math.Min(NumericUpDown4.Maximum, CLng(xmlChild.InnerText)))
             Case "PageFormatCorrection"
               ' The raw index is read back. A value past the list end or non-numeric text throws.
               CB_PageFormatCorrection.SelectedIndex = CLng(xmlChild.InnerText)
